@@ -103,10 +103,10 @@ Public Class pftparser
                         mLit = GetLiteralType(sbPft.Chars(CInt(i)), mLit)
                     Case Else
                         If (Not (i = sbPft.Length - 1) And mLit = LiteralType.NotLiteral) Then
-                            If i > 0 And i < (sbPft.Length - 2) Then
+                            If i > 0 Then
                                 ' Deletes a space whenever the next or previous character is also
                                 ' a space, so "a   b" becomes "a b".
-                                While sbPft.ToString(CInt(i), 2) = "  " Or sbPft.ToString(CInt(i - 1), 2) = "  "
+                                While i < (sbPft.Length - 2) AndAlso (sbPft.ToString(CInt(i), 2) = "  " Or sbPft.ToString(CInt(i - 1), 2) = "  ")
                                     sbPft.Remove(CInt(i), 1)
                                 End While
                             End If
@@ -115,7 +115,7 @@ Public Class pftparser
                                     ' Skips "&unifor" so that its "i" and "f" do not trigger line
                                     ' breaks. Adding 6 here and 1 below moves past all seven
                                     ' characters.
-                                    If sbPft.ToString(CInt(i), 7).ToLower = "&unifor" Then
+                                    If Mid(sbPft.ToString, CInt(i) + 1, 7).ToLower = "&unifor" Then
                                         i = i + 6
                                     End If
                                 ' Text from Chr(28) up to Chr(29) passes unchanged. If there is no
@@ -126,7 +126,7 @@ Public Class pftparser
                                         i = i + 1
                                     End While
                                 Case "e"c
-                                    If sbPft.ToString(CInt(i), 4).ToLower = "else" Then
+                                    If Mid(sbPft.ToString, CInt(i) + 1, 4).ToLower = "else" Then
                                         ' The keyword starts a new line. Adding 2 skips the
                                         ' inserted CR LF, and the increment below then passes the
                                         ' first letter.
@@ -207,7 +207,7 @@ Public Class pftparser
                             ' "fi" joins the previous line when that line is the "if", or is an
                             ' "else" directly following the "if", and only when grouping is on.
                             Select Case ((CType(sbSrc(i - 1).Chars(0), String).ToUpper = "I") Or  _
-                                        (IIf((sbSrc.Length > 2), (CType(sbSrc(i - 1).Chars(0), String).ToUpper = "E" And CType(sbSrc(IIf((sbSrc.Length > 2), (i - 2), 0)).Chars(0), String).ToUpper = "I"), False))) And bGroup = True
+                                        (IIf((i > 1), (CType(sbSrc(i - 1).Chars(0), String).ToUpper = "E" And CType(sbSrc(IIf((i > 1), (i - 2), 0)).Chars(0), String).ToUpper = "I"), False))) And bGroup = True
                                 Case True
                                     ArrLocal(ArrLocal.Count - 1) += sbSrc(i) + " "
                                 Case False
