@@ -47,40 +47,37 @@ Public Class PftParserTests
         Assert.Equal(Lines("if a then x fi "), seen)
     End Sub
 
-    <Fact>
-    Public Sub TabulationReformatsStoredTextAndIgnoresOneOrLess()
+    ' Sets Pft to text, then changes an option, which must raise PftChange once.
+    Private Shared Function AfterOptionChange(ByVal text As String, ByVal change As Action(Of PFTParser.pftparser)) As String
         Dim parser As New PFTParser.pftparser
-        parser.Pft = Nested
+        parser.Pft = text
         Dim changes As Integer = 0
         AddHandler parser.PftChange, Sub() changes += 1
-        parser.Tabulation = 4
-        Assert.Equal(Lines("if a then ", "    if b then 'x' else 'y' fi ", "fi "), parser.Pft)
-        parser.Tabulation = 1
-        Assert.Equal(4, parser.Tabulation)
+        change(parser)
         Assert.Equal(1, changes)
+        Return parser.Pft
+    End Function
+
+    <Fact>
+    Public Sub TabulationReformatsStoredTextAndIgnoresOneOrLess()
+        Assert.Equal(Lines("if a then ", "    if b then 'x' else 'y' fi ", "fi "),
+                     AfterOptionChange(Nested, Sub(parser)
+                                                   parser.Tabulation = 4
+                                                   parser.Tabulation = 1
+                                               End Sub))
     End Sub
 
     <Fact>
     Public Sub OneStringGroupOffPutsElseAndFiOnTheirOwnLines()
-        Dim parser As New PFTParser.pftparser
-        parser.Pft = Nested
-        Dim changes As Integer = 0
-        AddHandler parser.PftChange, Sub() changes += 1
-        parser.OneStringGroup = False
-        Assert.Equal(Lines("if a then ", "  if b then 'x' ", "  else 'y' ", "  fi ", "fi "), parser.Pft)
-        Assert.Equal(1, changes)
+        Assert.Equal(Lines("if a then ", "  if b then 'x' ", "  else 'y' ", "  fi ", "fi "),
+                     AfterOptionChange(Nested, Sub(parser) parser.OneStringGroup = False))
     End Sub
 
     <Fact>
     Public Sub OpeningBracketsMovesTrailingBracketToTheIfLine()
-        Dim parser As New PFTParser.pftparser
-        parser.Pft = "v1,(if p(v2) then v2 fi)"
-        Assert.Equal(Lines("v1,( ", "if p(v2) then v2 fi) "), parser.Pft)
-        Dim changes As Integer = 0
-        AddHandler parser.PftChange, Sub() changes += 1
-        parser.OpeningBrackets = True
-        Assert.Equal(Lines("v1, ", "(if p(v2) then v2 fi) "), parser.Pft)
-        Assert.Equal(1, changes)
+        Const text As String = "v1,(if p(v2) then v2 fi)"
+        Assert.Equal(Lines("v1,( ", "if p(v2) then v2 fi) "), Format(text))
+        Assert.Equal(Lines("v1, ", "(if p(v2) then v2 fi) "), AfterOptionChange(text, Sub(parser) parser.OpeningBrackets = True))
     End Sub
 
     <Fact>
