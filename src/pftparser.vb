@@ -115,7 +115,7 @@ Public Class pftparser
                                     ' Skips "&unifor" so that its "i" and "f" do not trigger line
                                     ' breaks. Adding 6 here and 1 below moves past all seven
                                     ' characters.
-                                    If Mid(sbPft.ToString, CInt(i) + 1, 7).ToLower = "&unifor" Then
+                                    If sbPft.ToString(CInt(i), Math.Min(7, sbPft.Length - CInt(i))).ToLower = "&unifor" Then
                                         i = i + 6
                                     End If
                                 ' Text from Chr(28) up to Chr(29) passes unchanged. If there is no
@@ -126,7 +126,7 @@ Public Class pftparser
                                         i = i + 1
                                     End While
                                 Case "e"c
-                                    If Mid(sbPft.ToString, CInt(i) + 1, 4).ToLower = "else" Then
+                                    If sbPft.ToString(CInt(i), Math.Min(4, sbPft.Length - CInt(i))).ToLower = "else" Then
                                         ' The keyword starts a new line. Adding 2 skips the
                                         ' inserted CR LF, and the increment below then passes the
                                         ' first letter.
