@@ -3,7 +3,7 @@ Imports System.Text
 
 Public Class pftparser
 
-    Private mPFT As String
+    Private mPFT As String = ""
     Private mTab As Integer
     Private bGroup As Boolean
     Private bBrackets As Boolean
@@ -182,18 +182,24 @@ Public Class pftparser
         For i = 0 To sbSrc.Length - 1
             sbSrc(i) = sbSrc(i).Trim
             ' A trailing "(" is carried to the start of the next line that begins with I.
+            Dim sCarried As String = sDoubleBracket
             If bBrackets = True And sbSrc(i).EndsWith("(") Then
+                sDoubleBracket += "("
+                ' A line that holds only the bracket is dropped. It stays in sbSrc, where the
+                ' look-backs below read it.
+                If sbSrc(i) = "(" Then Continue For
                 sbSrc(i) = Left(sbSrc(i), sbSrc(i).Length - 1).TrimEnd()
-                sDoubleBracket = "("
             End If
 
             Select Case sbSrc(i).Chars(0).ToString.ToUpper
                 Case "I"
-                    ArrLocal.Add(StrDup(iLevel * mTab, " ") + sDoubleBracket + sbSrc(i) + " ")
-                    sDoubleBracket = ""
+                    ' The line takes the brackets carried to it and passes its own on.
+                    ArrLocal.Add(StrDup(iLevel * mTab, " ") + sCarried + sbSrc(i) + " ")
+                    sDoubleBracket = sDoubleBracket.Substring(sCarried.Length)
                     iLevel = iLevel + 1
                 Case "E", "F"
-                    Select Case sbSrc(i).Chars(0).ToString.ToUpper
+                    ' The first line has no line before it, so it is laid out as plain text.
+                    Select Case IIf(i > 0, sbSrc(i).Chars(0).ToString.ToUpper, "")
                         Case "E"
                             If CType(sbSrc(i - 1).Chars(0), String).ToUpper = "I" And bGroup = True Then
                                 ArrLocal(ArrLocal.Count - 1) += sbSrc(i) + " "
@@ -213,6 +219,8 @@ Public Class pftparser
                                 Case False
                                     ArrLocal.Add(StrDup(iLevel * mTab, " ") + sbSrc(i) + " ")
                             End Select
+                        Case Else
+                            ArrLocal.Add(sbSrc(i) + " ")
                     End Select
                 Case Else
                     ArrLocal.Add(sbSrc(i) + " ")

@@ -36,6 +36,7 @@ Public Class PftParserTests
     <Fact>
     Public Sub ParsePftBreaksAndIndentsByNesting()
         Assert.Equal(Lines("if a then ", "  if b then 'x' else 'y' fi ", "fi "), Format(Nested))
+        Assert.Equal(Lines("f(val(v1),5,0), ", "if a then x fi "), Format("f(val(v1),5,0), if a then x fi"))
     End Sub
 
     <Fact>
@@ -78,6 +79,7 @@ Public Class PftParserTests
         Const text As String = "v1,(if p(v2) then v2 fi)"
         Assert.Equal(Lines("v1,( ", "if p(v2) then v2 fi) "), Format(text))
         Assert.Equal(Lines("v1, ", "(if p(v2) then v2 fi) "), AfterOptionChange(text, Sub(parser) parser.OpeningBrackets = True))
+        Assert.Equal(Lines("(if a then ", "  (if b then x fi) ", "fi) "), AfterOptionChange("(if a then (if b then x fi) fi)", Sub(parser) parser.OpeningBrackets = True))
     End Sub
 
     <Fact>
