@@ -66,7 +66,7 @@ Public Class pftparser
 
     Public Property Pft() As String
         Get
-            Return mPFT.ToString
+            Return mPFT
         End Get
         Set(ByVal Value As String)
             mPFT = Me.ParsePft(Value)
@@ -78,7 +78,7 @@ Public Class pftparser
         Dim sbPft As StringBuilder = New StringBuilder
         sbPft.Append(sPft)
         sbPft.Capacity = sbPft.Length
-        Dim i As Long = 0
+        Dim i As Integer = 0
 
       
 
@@ -88,66 +88,66 @@ Public Class pftparser
             ' All incoming line breaks are dropped, so the only breaks in the output are the ones
             ' inserted before keywords and comments.
             While i < sbPft.Length
-                If sbPft.Chars(CInt(i)) = Chr(13) Or sbPft.Chars(CInt(i)) = Chr(10) Then
-                    sbPft.Remove(CInt(i), 1)
+                If sbPft.Chars(i) = Chr(13) Or sbPft.Chars(i) = Chr(10) Then
+                    sbPft.Remove(i, 1)
                 Else
                     i = i + 1
                 End If
             End While
             i = 0
             While i <= (sbPft.Length - 1)
-                Select Case sbPft.Chars(CInt(i))
+                Select Case sbPft.Chars(i)
                     ' Single quote, double quote and bar toggle the literal state. Nothing inside
                     ' a literal is reformatted.
                     Case Chr(39), Chr(34), Chr(124)
-                        mLit = GetLiteralType(sbPft.Chars(CInt(i)), mLit)
+                        mLit = GetLiteralType(sbPft.Chars(i), mLit)
                     Case Else
                         If (Not (i = sbPft.Length - 1) And mLit = LiteralType.NotLiteral) Then
                             If i > 0 Then
                                 ' Deletes a space whenever the next or previous character is also
                                 ' a space, so "a   b" becomes "a b".
-                                While i < (sbPft.Length - 2) AndAlso (sbPft.ToString(CInt(i), 2) = "  " Or sbPft.ToString(CInt(i - 1), 2) = "  ")
-                                    sbPft.Remove(CInt(i), 1)
+                                While i < (sbPft.Length - 2) AndAlso (sbPft.ToString(i, 2) = "  " Or sbPft.ToString(i - 1, 2) = "  ")
+                                    sbPft.Remove(i, 1)
                                 End While
                             End If
-                            Select Case Char.ToLower(sbPft.Chars(CInt(i)))
+                            Select Case Char.ToLower(sbPft.Chars(i))
                                 Case "&"c
                                     ' Skips "&unifor" so that its "i" and "f" do not trigger line
                                     ' breaks. Adding 6 here and 1 below moves past all seven
                                     ' characters.
-                                    If sbPft.ToString(CInt(i), Math.Min(7, sbPft.Length - CInt(i))).ToLower = "&unifor" Then
+                                    If sbPft.ToString(i, Math.Min(7, sbPft.Length - i)).ToLower = "&unifor" Then
                                         i = i + 6
                                     End If
                                 ' Text from Chr(28) up to Chr(29) passes unchanged. If there is no
                                 ' closing Chr(29), the read fails and the error box is shown
                                 ' instead.
                                 Case Chr(28)
-                                    While (sbPft.Chars(CInt(i)) <> Chr(29))
+                                    While (sbPft.Chars(i) <> Chr(29))
                                         i = i + 1
                                     End While
                                 Case "e"c
-                                    If sbPft.ToString(CInt(i), Math.Min(4, sbPft.Length - CInt(i))).ToLower = "else" Then
+                                    If sbPft.ToString(i, Math.Min(4, sbPft.Length - i)).ToLower = "else" Then
                                         ' The keyword starts a new line. Adding 2 skips the
                                         ' inserted CR LF, and the increment below then passes the
                                         ' first letter.
-                                        sbPft.Insert(CInt(i), NewLine.ToString, 1)
+                                        sbPft.Insert(i, NewLine, 1)
                                         i = i + 2
                                     End If
                                 Case "i"c
                                     ' Matching uses the two letters alone, wherever they occur
                                     ' outside a literal.
-                                    If sbPft.ToString(CInt(i), 2).ToLower = "if" Then
-                                        sbPft.Insert(CInt(i), NewLine.ToString, 1)
+                                    If sbPft.ToString(i, 2).ToLower = "if" Then
+                                        sbPft.Insert(i, NewLine, 1)
                                         i = i + 2
                                     End If
                                 Case "f"c
-                                    If sbPft.ToString(CInt(i), 2).ToLower = "fi" Then
-                                        sbPft.Insert(CInt(i), NewLine.ToString, 1)
+                                    If sbPft.ToString(i, 2).ToLower = "fi" Then
+                                        sbPft.Insert(i, NewLine, 1)
                                         i = i + 2
                                     End If
                                 Case "/"c
-                                    If sbPft.ToString(CInt(i), 2).ToLower = "/*" Then
-                                        sbPft.Insert(CInt(i), NewLine.ToString, 1)
+                                    If sbPft.ToString(i, 2).ToLower = "/*" Then
+                                        sbPft.Insert(i, NewLine, 1)
                                         i = i + 2
                                     End If
                             End Select
@@ -159,13 +159,13 @@ Public Class pftparser
                 If sbPft.Chars(0) = " " Then sbPft.Remove(0, 1)
                 ' A keyword at the very start leaves a leading CR LF, which is removed here.
                 If sbPft.Chars(0) = Chr(13) Then sbPft.Remove(0, 2)
-                If sbPft.Chars(CInt(sbPft.Length - 1)) = " " Then sbPft.Remove(CInt(sbPft.Length - 1), 1)
+                If sbPft.Chars(sbPft.Length - 1) = " " Then sbPft.Remove(sbPft.Length - 1, 1)
                 Return Join(StairMaker(Split(sbPft.ToString, NewLine)), NewLine)
             Else
                 Return ""
             End If
         Catch e As Exception
-            MsgBox(e.Message.ToString, MsgBoxStyle.Critical, "Ошибка форматирования")
+            MsgBox(e.Message, MsgBoxStyle.Critical, "Ошибка форматирования")
             sbPft.Remove(0, sbPft.Length)
         Finally
             sbPft = Nothing
